@@ -372,9 +372,10 @@ Partial Class Kernal
         ShowDes("安装步骤完成！")
 
         ' Runs through the WPF dispatcher so it also works when Install is called off the UI
-        ' thread. The buttons are late-bound and must expose IsEnabled.
+        ' thread. The buttons, when given, are late-bound and must expose IsEnabled; an install
+        ' given none (the privacy window's) skips them.
         System.Windows.Application.Current.Dispatcher.Invoke(Sub()
-                                                                  If Not Jing Then
+                                                                  If Not Jing AndAlso InstallButton IsNot Nothing Then
                                                                       InstallButton.IsEnabled = True
                                                                       UnInstallButton.IsEnabled = True
                                                                   End If
