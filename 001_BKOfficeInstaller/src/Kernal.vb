@@ -24,7 +24,7 @@ Partial Class Kernal
     Public Shared V As String = "2024.1218"
 
     ' 引入字体资源
-    <DllImport("gdi32.dll", EntryPoint:="AddFontResource")>
+    <DllImport("gdi32.dll", EntryPoint:="AddFontResource", SetLastError:=True)>
     Private Shared Function AddFontResource(ByVal lpFileName As String) As Int32
     End Function
     <DllImport("gdi32.dll", EntryPoint:="RemoveFontResource")>
@@ -409,7 +409,7 @@ Partial Class Kernal
         Else
             ' In this mode the application closes even when Errors is not empty, and the errors
             ' are never shown.
-            System.Windows.Application.Current.Shutdown()
+            System.Windows.Application.Current.Dispatcher.Invoke(Sub() System.Windows.Application.Current.Shutdown())
         End If
     End Sub
 
@@ -508,11 +508,11 @@ Partial Class Kernal
 
                 ' 尝试删除字体文件，但应预期到可能失败
                 Dim fontFilePath As String = Path.Combine(fontsDirectory, font)
+                ' 删除字体文件之前必须先调用该方法，否则文件仍被占用
+                RemoveFontResource(fontFilePath)
                 If File.Exists(fontFilePath) Then
                     File.Delete(fontFilePath)
                 End If
-                ' 卸载字体之后必须调用该方法
-                RemoveFontResource(fontFilePath)
 
                 Threading.Thread.Sleep(200) ' 200ms delay
             Next
@@ -532,6 +532,8 @@ Partial Class Kernal
             For Each font As String In fonts
                 ' 删除字体文件
                 Dim fontFilePath As String = Path.Combine(fontsDirectory, font)
+                ' 先卸载字体，释放文件
+                RemoveFontResource(fontFilePath)
                 If File.Exists(fontFilePath) Then
                     File.Delete(fontFilePath)
                 End If
@@ -547,8 +549,6 @@ Partial Class Kernal
                         End Try
                     End If
                 End Using
-                ' 卸载字体
-                RemoveFontResource(fontFilePath)
 
                 Threading.Thread.Sleep(200) ' 200ms delay
             Next

@@ -57,8 +57,9 @@ Public Class MainWindow
                 Return
             End If
             Kernal.AppPath = tmp & "\BKOffice\"
-            ' For a drive root, "C:\" gives "C:\\BKOffice\", which becomes "C:\BKOffice\".
-            Kernal.AppPath = Kernal.AppPath.Replace("\\", "\")
+            ' For a drive root, "C:\" gives "C:\\BKOffice\", which becomes "C:\BKOffice\"; the leading
+            ' "\\" of a network share is kept.
+            Kernal.AppPath = Kernal.AppPath.Substring(0, 2) & Kernal.AppPath.Substring(2).Replace("\\", "\")
             PathTextBox.Content = Kernal.AppPath
         End If
     End Sub
