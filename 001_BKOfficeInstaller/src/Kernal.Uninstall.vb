@@ -14,7 +14,7 @@ Partial Class Kernal
         Try
             Dim UninstallKey = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\BKOffice")
             UninstallKey.SetValue("DisplayName", "不坑盒子")
-            UninstallKey.SetValue("DisplayVersion", V)
+            UninstallKey.SetValue("DisplayVersion", Version)
             UninstallKey.SetValue("DisplayIcon", AppPath & Files.Item("logo"))
             UninstallKey.SetValue("InstallLocation", AppPath)
             UninstallKey.SetValue("UninstallString", """" & System.Reflection.Assembly.GetExecutingAssembly().Location & """ /u")

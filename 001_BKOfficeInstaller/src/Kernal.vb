@@ -21,7 +21,7 @@ Partial Class Kernal
     ''' Ends with a backslash; every path below is built by plain concatenation and relies on it.
     ''' </summary>
     Public Shared AppPath As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\不坑老师\不坑盒子2024\"
-    Public Shared V As String = "2024.1218"
+    Public Shared Version As String = "2024.1218"
 
     ' 引入字体资源
     <DllImport("gdi32.dll", EntryPoint:="AddFontResource", SetLastError:=True)>
@@ -147,7 +147,7 @@ Partial Class Kernal
     ''' Returns the largest "Version" value found under the v* keys, compared as text, or "" when
     ''' none exists.
     ''' </summary>
-    Private Shared Function getV()
+    Private Shared Function getNetFrameworkVersion()
         Dim registryKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\NET Framework Setup\NDP")
         Dim value = ""
         For Each subKeyName As String In registryKey.GetSubKeyNames
@@ -309,12 +309,12 @@ Partial Class Kernal
             WordKey.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
             WordKey.SetValue("LoadBehavior", 3)
             WordKey.SetValue("CommandLineSafe", 1)
-            Dim WordKey7 = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\Word\Addins\BKOffice.Word")
-            WordKey7.SetValue("FriendlyName", "不坑盒子")
-            WordKey7.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
-            WordKey7.SetValue("LoadBehavior", 3)
-            WordKey7.SetValue("CommandLineSafe", 1)
-            WordKey7.SetValue("Bits", 64)
+            Dim WordUserKey = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\Word\Addins\BKOffice.Word")
+            WordUserKey.SetValue("FriendlyName", "不坑盒子")
+            WordUserKey.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
+            WordUserKey.SetValue("LoadBehavior", 3)
+            WordUserKey.SetValue("CommandLineSafe", 1)
+            WordUserKey.SetValue("Bits", 64)
 
             ' Each Office add-in also gets an empty-valued entry under the matching Kingsoft key:
             ' WPS for Word, ET for Excel, WPP for PowerPoint.
@@ -327,11 +327,11 @@ Partial Class Kernal
             ExcelKey.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
             ExcelKey.SetValue("LoadBehavior", 3)
             ExcelKey.SetValue("CommandLineSafe", 1)
-            Dim ExcelKey7 = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\BKOffice.Excel")
-            ExcelKey7.SetValue("FriendlyName", "不坑盒子")
-            ExcelKey7.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
-            ExcelKey7.SetValue("LoadBehavior", 3)
-            ExcelKey7.SetValue("CommandLineSafe", 1)
+            Dim ExcelUserKey = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\Excel\Addins\BKOffice.Excel")
+            ExcelUserKey.SetValue("FriendlyName", "不坑盒子")
+            ExcelUserKey.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
+            ExcelUserKey.SetValue("LoadBehavior", 3)
+            ExcelUserKey.SetValue("CommandLineSafe", 1)
 
             My.Computer.Registry.LocalMachine.CreateSubKey("SOFTWARE\Kingsoft\Office\ET\AddinsWL").SetValue("BKOffice.Excel", "")
             My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Kingsoft\Office\ET\AddinsWL").SetValue("BKOffice.Excel", "")
@@ -342,16 +342,16 @@ Partial Class Kernal
             PowerPointKey.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
             PowerPointKey.SetValue("LoadBehavior", 3)
             PowerPointKey.SetValue("CommandLineSafe", 1)
-            Dim PowerPointKey7 = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\PowerPoint\Addins\BKOffice.PPT")
-            PowerPointKey7.SetValue("FriendlyName", "不坑盒子")
-            PowerPointKey7.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
-            PowerPointKey7.SetValue("LoadBehavior", 3)
-            PowerPointKey7.SetValue("CommandLineSafe", 1)
+            Dim PowerPointUserKey = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Microsoft\Office\PowerPoint\Addins\BKOffice.PPT")
+            PowerPointUserKey.SetValue("FriendlyName", "不坑盒子")
+            PowerPointUserKey.SetValue("Description", "不坑老师为大家开发制作的Office效率工具")
+            PowerPointUserKey.SetValue("LoadBehavior", 3)
+            PowerPointUserKey.SetValue("CommandLineSafe", 1)
 
-            Dim WPS_key1 = My.Computer.Registry.LocalMachine.CreateSubKey("SOFTWARE\Kingsoft\Office\WPP\AddinsWL")
-            WPS_key1.SetValue("BKOffice.PPT", "")
-            WPS_key1 = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Kingsoft\Office\WPP\AddinsWL")
-            WPS_key1.SetValue("BKOffice.PPT", "")
+            Dim WppKey = My.Computer.Registry.LocalMachine.CreateSubKey("SOFTWARE\Kingsoft\Office\WPP\AddinsWL")
+            WppKey.SetValue("BKOffice.PPT", "")
+            WppKey = My.Computer.Registry.CurrentUser.CreateSubKey("SOFTWARE\Kingsoft\Office\WPP\AddinsWL")
+            WppKey.SetValue("BKOffice.PPT", "")
 
         Catch ex As Exception
             Errors.Add("写关键注册表失败")

@@ -70,7 +70,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
-        Version.Content = Kernal.V.ToString()
+        Version.Content = Kernal.Version
         ' An existing Word add-in entry means an earlier install, so the button offers an update.
         If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\Microsoft\Office\Word\Addins\BKOffice.Word", "FriendlyName", Nothing) IsNot Nothing Then
             InstallButton.Content = "更新"
