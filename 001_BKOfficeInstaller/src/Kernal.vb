@@ -231,7 +231,6 @@ Partial Class Kernal
                     sw.Write(o)
                     sw.Close()
                 ElseIf (TypeName(o) = "Icon") Then
-                    Dim icon As Icon = o
                     Using fs = New FileStream(path, FileMode.Create)
                         o.Save(fs)
                     End Using
@@ -477,8 +476,7 @@ Partial Class Kernal
 
                 ' 检查字体是否安装成功
                 If result = 0 Then
-                    Dim error_ = Marshal.GetLastWin32Error()
-                    Errors.Add($"字体安装失败: {error_}")
+                    Errors.Add($"字体安装失败: {Marshal.GetLastWin32Error()}")
                 End If
 
                 ' 延时以确保系统稳定性
@@ -582,7 +580,6 @@ Partial Class Kernal
                     sw.Close()
                     Return path
                 ElseIf (TypeName(obj) = "Icon") Then
-                    Dim icon As Icon = obj
                     Using fs = New FileStream(path, FileMode.Create)
                         obj.Save(fs)
                     End Using
