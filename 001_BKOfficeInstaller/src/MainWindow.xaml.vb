@@ -76,15 +76,15 @@ Public Class MainWindow
             InstallButton.Content = "更新"
         End If
         ' A recorded install location overrides the default path.
-        Dim key As Object = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\BKOffice", "InstallLocation", Nothing)
-        If key IsNot Nothing Then
-            Kernal.AppPath = CStr(key)
+        Dim installLocation As Object = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\BKOffice", "InstallLocation", Nothing)
+        If installLocation IsNot Nothing Then
+            Kernal.AppPath = CStr(installLocation)
         End If
         PathTextBox.Content = Kernal.AppPath
     End Sub
 
     Private Sub Label_MouseDown(sender As Object, e As MouseButtonEventArgs)
-        Dim PVCY As PVCY = New PVCY()
-        PVCY.ShowDialog()
+        Dim privacyWindow As PVCY = New PVCY()
+        privacyWindow.ShowDialog()
     End Sub
 End Class

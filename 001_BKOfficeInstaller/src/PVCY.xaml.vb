@@ -16,7 +16,7 @@ Public Class PVCY
     ''' <summary>
     ''' Closes only this window.
     ''' </summary>
-    Private Sub Button_Uninstall(sender As Object, e As RoutedEventArgs)
+    Private Sub Button_Close(sender As Object, e As RoutedEventArgs)
         Me.Close()
     End Sub
 End Class
