@@ -1,9 +1,9 @@
 Imports System.Diagnostics
 
 Friend Class Repair
-    Public Shared Function addFireWall(ruleName As String, prot As String) As String
+    Public Shared Function addFireWall(ruleName As String, port As String) As String
         Kernal.ShowDes($"添加防火墙规则：{ruleName}")
-        Return RunCommand($"advfirewall firewall Add rule name=""{ruleName}"" dir=in protocol=tcp localport={prot} action=allow")
+        Return RunCommand($"advfirewall firewall Add rule name=""{ruleName}"" dir=in protocol=tcp localport={port} action=allow")
     End Function
     Public Shared Function addUrlAcl(url As String) As String
         Kernal.ShowDes($"添加网络规则：{url}")
@@ -23,9 +23,9 @@ Friend Class Repair
             "不坑盒子"
         }
         ' Each rule is removed by its exact name.
-        For Each i As String In netsh_list
-            Kernal.ShowDes($"删除防火墙规则：{i}")
-            RunCommand($"advfirewall firewall delete rule name=""{i}"" ")
+        For Each ruleName As String In netsh_list
+            Kernal.ShowDes($"删除防火墙规则：{ruleName}")
+            RunCommand($"advfirewall firewall delete rule name=""{ruleName}"" ")
         Next
     End Sub
     ''' <summary>
