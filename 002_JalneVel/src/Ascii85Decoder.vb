@@ -1,6 +1,6 @@
 Friend Module Ascii85Decoder
 
-    Private ReadOnly bt85() As UInteger = {85 ^ 4, 85 ^ 3, 85 ^ 2, 85, 1}
+    Private ReadOnly pow85() As UInteger = {85 ^ 4, 85 ^ 3, 85 ^ 2, 85, 1}
 
     ''' <summary>
     ''' Decode the specified string.
@@ -20,15 +20,15 @@ Friend Module Ascii85Decoder
                 ' z means four zero bytes only between groups, where c is still zero.
                 If p = "z"c AndAlso i = 0 Then
 
-                    bt85w(output, c, 0)
+                    WriteGroup(output, c, 0)
 
                 ElseIf "!"c <= p AndAlso p <= "u"c Then
 
-                    c += bt85(i) * (AscW(p) - AscW("!"c))
+                    c += pow85(i) * (AscW(p) - AscW("!"c))
                     i += 1
-                    If i = bt85.Length Then
+                    If i = pow85.Length Then
 
-                        bt85w(output, c, 0)
+                        WriteGroup(output, c, 0)
                         i = 0
                         c = 0
                     End If
@@ -41,25 +41,25 @@ Friend Module Ascii85Decoder
             If i = 1 Then Throw New Exception()
             If i > 1 Then
 
-                For j = i To bt85.Length - 1
+                For j = i To pow85.Length - 1
                     ' Missing digits are padded with the top digit 84 so the truncated value
                     ' rounds up; only the leading bytes are kept, e.g. two characters yield one
                     ' byte.
-                    c += CUInt(AscW("u"c) - AscW("!"c)) * bt85(j)
+                    c += CUInt(AscW("u"c) - AscW("!"c)) * pow85(j)
                 Next
-                bt85w(output, c, bt85.Length - i)
+                WriteGroup(output, c, pow85.Length - i)
             End If
             Return output.ToArray
         End Using
     End Function
 
-    Private Sub bt85w(stream As System.IO.Stream, i As UInteger, omit As Integer)
-        stream.WriteByte(CByte(i >> 24))
+    Private Sub WriteGroup(stream As System.IO.Stream, value As UInteger, omit As Integer)
+        stream.WriteByte(CByte(value >> 24))
         If omit = 3 Then Return
-        stream.WriteByte(CByte((i >> 16) And &HFFUI))
+        stream.WriteByte(CByte((value >> 16) And &HFFUI))
         If omit = 2 Then Return
-        stream.WriteByte(CByte((i >> 8) And &HFFUI))
+        stream.WriteByte(CByte((value >> 8) And &HFFUI))
         If omit = 1 Then Return
-        stream.WriteByte(CByte(i And &HFFUI))
+        stream.WriteByte(CByte(value And &HFFUI))
     End Sub
 End Module
